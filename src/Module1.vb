@@ -195,6 +195,8 @@ Module Module1
                         .Connected = True
                         .Save()
                     End With
+                    Dim NBs As IQNotebooks = LoadNotebooks()
+                    NBs.SaveNBsDB(NBs)
 
                     sENLog &= "EN Connect success"
                     sENLog &= vbTab + "Output=-10"
@@ -402,6 +404,7 @@ Module Module1
                 Exit Function
             End If
             If iLastSeq = -30 Then
+                AddNotes(IQENNBGuid, IQENTagGuid, DBOptions.SyncParams.LastSeq, aIQ, False)
                 sENLog &= vbTab & "Notes count, Output=" & aIQ.Count.ToString
                 WriteLog()
                 Main = aIQ.Count
@@ -1132,7 +1135,7 @@ Module Module1
                 i1 = InStr(CInt(i), sDoc, "<table", CompareMethod.Text)
                 If i1 >= i Then
                     i1 = i1 + 6
-                    i2 = InStr(i1 + 1, sDoc, ">", CompareMethod.Text) + 1
+                    i2 = InStr(i1, sDoc, ">", CompareMethod.Text)
                     s = Trim(Mid(sDoc, i1, i2 - i1))
                     ' Attributes are split on spaces, so double spaces are reduced and ": " inside
                     ' a style is tightened to ":" first; the space is put back after the tag is
@@ -1158,7 +1161,7 @@ Module Module1
 
                     s = cTableAtt.SaveAsList(" ", "=")
                     s = Replace(s, ":", ": ", , , CompareMethod.Text)
-                    sDoc = Left(sDoc, i1) & s & Mid(sDoc, i2 + 1)
+                    sDoc = Left(sDoc, i1 - 1) & RTrim(" " & s) & Mid(sDoc, i2)
                     ' The search resumes from the rewritten tag and ends when InStr returns 0.
                     i = i1
                 End If
@@ -1459,8 +1462,12 @@ Module Module1
             OpenDBConn = True
         Catch ex As Exception
             ' MsgBox waits for the user, so a failed open blocks the run until the dialog is
-            ' closed.
-            MsgBox("failed to open db" & sConn)
+            ' closed. Where no dialog can be shown (Mono without a display) it throws, and the run
+            ' goes on to its -6 all the same.
+            Try
+                MsgBox("failed to open db" & sConn)
+            Catch
+            End Try
         End Try
     End Function
     Public Function GetIQENNBGuid() As String

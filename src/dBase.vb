@@ -134,6 +134,41 @@ Public Class NumberFields
 
     End Function
 End Class
+Public Class YNFields
+    Function SaveValue(ByVal FID As Long, ByVal ItemID As Long, ByVal bValue As Boolean, ByVal dDate As DateTime) As Boolean
+
+        Dim rs As New ADODB.Recordset
+        Dim sSQL As String
+        SaveValue = True
+        Try
+            sSQL = " * FROM ¯fYesNo WHERE (([FieldID]=" & FID & ") AND ([ItemID]=" & ItemID & "));"
+            ' False deletes the row, as "" and 0 do for text and number fields.
+            If bValue Then
+
+                sSQL = "SELECT" & sSQL
+                rs.Open(sSQL, db2, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
+                If rs.State = ADODB.ObjectStateEnum.adStateOpen Then
+                    If rs.EOF Then
+                        rs.AddNew()
+                    End If
+                    If dDate.ToOADate > 0 Then
+                        rs.Fields("Modified").Value = dDate
+                    End If
+                    rs.Fields("ItemID").Value = ItemID
+                    rs.Fields("FieldID").Value = FID
+                    rs.Fields("Value").Value = bValue
+                    rs.Update()
+                End If
+            Else
+                sSQL = "DELETE" & sSQL
+                db2.Execute(sSQL)
+            End If
+        Catch ex As Exception
+            SaveValue = False
+        End Try
+
+    End Function
+End Class
 Public Class Tags
     Public TagIDByTagName As GenCollection
     Public bNewTagAdded As Boolean
