@@ -29,6 +29,10 @@ Public Class SyncJobTests
     <Fact>
     Sub SignOutAnswersMinus11()
         Assert.Equal(-11, E.Sync(-2))
+        ' The program signs out by asking the SDK to sign in afresh on www2.evernote.com.
+        EvernoteSDK.Advanced.ENSessionAdvanced.SetSharedSessionConsumerKey("key", "secret", "www2.evernote.com")
+        EvernoteSDK.Advanced.ENSessionAdvanced.SharedSession.Startup()
+        Assert.True(EvernoteSDK.Advanced.ENSessionAdvanced.SharedSession.IsAuthenticated)
     End Sub
 
     <Fact>
@@ -144,17 +148,19 @@ Public Class SyncJobTests
         Assert.Contains("EN>IQ: 0", E.Param("ENSyncOutput"))
         Assert.Equal(0L, E.ItemByGuid(n.Guid))
 
-        ' Push only: the item goes up, the note stays out.
+        ' Push only: the item goes up, a new note stays out.
         Dim a As Long = E.AddItem("Pushed", "<p>p</p>", Now.AddMinutes(-2))
+        Dim n2 As Note = NewNote("New", "<p>n</p>", E.Param("ENSyncNBGuid"))
         Assert.Equal(0, E.Sync(-5))
         Assert.Contains("EN>IQ: Off", E.Param("ENSyncOutput"))
         Assert.NotEqual("", E.Text(148, a))
-        Assert.Equal(0L, E.ItemByGuid(n.Guid))
+        Assert.Equal(0L, E.ItemByGuid(n2.Guid))
 
         ' Redo all pulls every note again, those that earlier runs passed over among them.
         Assert.Equal(0, E.Sync(-3))
-        Assert.Contains("EN>IQ: 2/0", E.Param("ENSyncOutput"))
+        Assert.Contains("EN>IQ: 3/0", E.Param("ENSyncOutput"))
         Assert.NotEqual(0L, E.ItemByGuid(n.Guid))
+        Assert.NotEqual(0L, E.ItemByGuid(n2.Guid))
     End Sub
 
     <Fact>

@@ -57,7 +57,6 @@ Namespace EvernoteSDK.Advanced
         Private Shared Function Meta(n As Note, s As NotesMetadataResultSpec) As NoteMetadata
             Dim m As New NoteMetadata With {.Guid = n.Guid}
             If s.IncludeTitle Then m.Title = n.Title
-            If s.IncludeCreated Then m.Created = n.Created
             If s.IncludeUpdated Then m.Updated = n.Updated
             If s.IncludeDeleted Then m.Deleted = n.Deleted
             If s.IncludeUpdateSequenceNum Then m.UpdateSequenceNum = n.UpdateSequenceNum

@@ -54,7 +54,6 @@ Namespace Evernote.EDAM.NoteStore
 
     Public Class NotesMetadataResultSpec
         Public Property IncludeTitle As Boolean
-        Public Property IncludeCreated As Boolean
         Public Property IncludeUpdated As Boolean
         Public Property IncludeDeleted As Boolean
         Public Property IncludeUpdateSequenceNum As Boolean
@@ -65,7 +64,6 @@ Namespace Evernote.EDAM.NoteStore
     Public Class NoteMetadata
         Public Property Guid As String
         Public Property Title As String
-        Public Property Created As Long
         Public Property Updated As Long
         Public Property Deleted As Long
         Public Property UpdateSequenceNum As Integer
