@@ -50,6 +50,7 @@ Public Class SyncJobTests
         Assert.Equal(E.Store().GetSyncState().UpdateCount.ToString, E.Param("ENSyncNewSeq"))
         Assert.True(CLng(E.Param("ENSyncLastSeq")) < CLng(E.Param("ENSyncNewSeq")))
         Assert.Equal("1", E.Param("ENSyncCount"))
+        Assert.DoesNotContain("error", E.Param("ENSyncOutput"))
         Assert.True(CDate(E.Param("ENSyncUpdate")) >= Now.AddMinutes(-3))
 
         ' A second run pushes nothing again.
@@ -79,6 +80,7 @@ Public Class SyncJobTests
         Assert.Equal("In notebook", E.Text(1, i1))
         Assert.Equal("<p>alpha &amp; beta</p>", E.Text(10, i1))
         Assert.Equal("alpha & beta", E.Text(21, i1))
+        Assert.DoesNotContain("error", E.Param("ENSyncOutput"))
         Assert.Equal("Tagged", E.Text(1, i2))
         Assert.Equal("http://example.com/g", E.Text(15, i2))
         Assert.Equal(2L, E.Exec("SELECT COUNT(*) FROM ¯Items"))
