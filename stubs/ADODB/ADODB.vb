@@ -77,7 +77,7 @@ Namespace ADODB
         Private Const RowIDName As String = "ADODB_rowid"
 
         Private mConn As Connection
-        Private mColumns As String
+        Private mSelectHead As String
         Private mTable As String
         Private mNames As New List(Of String)
         Private mRows As New List(Of Object())
@@ -90,15 +90,15 @@ Namespace ADODB
             Dim m As Match
 
             mConn = conn
-            mColumns = Nothing
+            mSelectHead = Nothing
             mTable = Nothing
             sql = Connection.Translate(sql)
             m = Regex.Match(sql, "^\s*SELECT\s+(.+?)\s+FROM\s+([^\s,();]+)\s*((?:WHERE|ORDER|LIMIT)\b.*|;?\s*)$",
                 RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If m.Success Then
-                mColumns = m.Groups(1).Value
                 mTable = m.Groups(2).Value
-                sql = "SELECT " & mColumns & ", rowid AS " & RowIDName & " FROM " & mTable & " " & m.Groups(3).Value
+                mSelectHead = "SELECT " & m.Groups(1).Value & ", rowid AS " & RowIDName & " FROM " & mTable & " "
+                sql = mSelectHead & m.Groups(3).Value
             End If
             mNames.Clear()
             mRows.Clear()
@@ -203,7 +203,7 @@ Namespace ADODB
                     rowID = cmd.ExecuteScalar()
                 End Using
                 mRows.RemoveAt(mPos)
-                Query("SELECT " & mColumns & ", rowid AS " & RowIDName & " FROM " & mTable & " WHERE rowid = @rowid", rowID)
+                Query(mSelectHead & "WHERE rowid = @rowid", rowID)
                 mAdding = False
             End If
             mChanged.Clear()

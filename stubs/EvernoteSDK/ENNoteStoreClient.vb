@@ -173,6 +173,14 @@ Namespace EvernoteSDK.Advanced
             If String.IsNullOrWhiteSpace(name) Then Throw New EDAMUserException(EDAMErrorCode.BAD_DATA_FORMAT, parameter)
         End Sub
 
+        ' A notebook or tag name: not empty, and not taken (compared without letter case).
+        Private Shared Sub CheckNewName(name As String, taken As IEnumerable(Of String), parameter As String)
+            CheckName(name, parameter)
+            If taken.Contains(name, StringComparer.OrdinalIgnoreCase) Then
+                Throw New EDAMUserException(EDAMErrorCode.DATA_CONFLICT, parameter)
+            End If
+        End Sub
+
         ' --- Notebooks ---
 
         Public Function ListNotebooks() As List(Of Notebook)
@@ -185,10 +193,7 @@ Namespace EvernoteSDK.Advanced
 
         Public Function CreateNotebook(nb As Notebook) As Notebook
             Dim a = Load()
-            CheckName(nb.Name, "Notebook.name")
-            If a.Notebooks.Any(Function(x) String.Equals(x.Name, nb.Name, StringComparison.OrdinalIgnoreCase)) Then
-                Throw New EDAMUserException(EDAMErrorCode.DATA_CONFLICT, "Notebook.name")
-            End If
+            CheckNewName(nb.Name, a.Notebooks.Select(Function(x) x.Name), "Notebook.name")
             Dim s As New Notebook With {.Guid = LocalStore.NewGuid(), .Name = nb.Name, .Stack = nb.Stack,
                                         .ServiceUpdated = Now(), .UpdateSequenceNum = a.NextUsn()}
             a.Notebooks.Add(s)
@@ -214,10 +219,7 @@ Namespace EvernoteSDK.Advanced
 
         Public Function CreateTag(t As Tag) As Tag
             Dim a = Load()
-            CheckName(t.Name, "Tag.name")
-            If a.Tags.Any(Function(x) String.Equals(x.Name, t.Name, StringComparison.OrdinalIgnoreCase)) Then
-                Throw New EDAMUserException(EDAMErrorCode.DATA_CONFLICT, "Tag.name")
-            End If
+            CheckNewName(t.Name, a.Tags.Select(Function(x) x.Name), "Tag.name")
             Dim s As New Tag With {.Guid = LocalStore.NewGuid(), .Name = t.Name, .UpdateSequenceNum = a.NextUsn()}
             a.Tags.Add(s)
             Save(a)
