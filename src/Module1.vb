@@ -133,6 +133,7 @@ Module Module1
                 LogOut()
                 sENLog &= "Logged out"
                 sENLog &= vbTab + "Output=-11"
+                OpenDB()
                 WriteLog()
                 Main = -11
                 Exit Function

@@ -28,11 +28,13 @@ Public Class SyncJobTests
 
     <Fact>
     Sub SignOutAnswersMinus11()
+        E.Sync(-1)
         Assert.Equal(-11, E.Sync(-2))
-        ' The program signs out by asking the SDK to sign in afresh on www2.evernote.com.
-        EvernoteSDK.Advanced.ENSessionAdvanced.SetSharedSessionConsumerKey("key", "secret", "www2.evernote.com")
-        EvernoteSDK.Advanced.ENSessionAdvanced.SharedSession.Startup()
-        Assert.True(EvernoteSDK.Advanced.ENSessionAdvanced.SharedSession.IsAuthenticated)
+        Assert.Null(E.Store())
+        Assert.Equal("-2" & vbTab & "Logged out" & vbTab & "Output=-11", E.Param("ENSyncOutput"))
+        ' The next run signs in again.
+        Assert.Equal(0, E.Sync(0))
+        Assert.NotNull(E.Store())
     End Sub
 
     <Fact>

@@ -30,11 +30,13 @@ Namespace EvernoteSDK.Advanced
     Public Class ENSessionAdvanced
         Private Shared _shared As ENSessionAdvanced
         Private ReadOnly file As String
+        Private ReadOnly served As Boolean
         Private signedIn As Boolean
 
         Private Sub New(host As String)
             If String.IsNullOrEmpty(host) Then host = "www.evernote.com"
             file = LocalStore.PathFor(host)
+            served = {"www.evernote.com", "www.yinxiang.com", "app.yinxiang.com"}.Contains(host.ToLowerInvariant())
         End Sub
 
         ' The key and secret are not checked; the host picks the local account.
@@ -61,7 +63,18 @@ Namespace EvernoteSDK.Advanced
         End Property
 
         ' Signs the host's account in, creating it when new, and records the sign-in in its file.
+        ' On a host the service does not serve the sign-in fails, and that signs out every account.
         Public Sub AuthenticateToEvernote()
+            If Not served Then
+                Dim dir = Path.GetDirectoryName(file)
+                For Each f In If(Directory.Exists(dir), Directory.GetFiles(dir, "*.xml"), {})
+                    Dim o = LocalStore.Load(f)
+                    o.SignedIn = False
+                    LocalStore.Save(f, o)
+                Next
+                signedIn = False
+                Return
+            End If
             Dim a = LocalStore.Load(file)
             a.SignedIn = True
             LocalStore.Save(file, a)
