@@ -32,6 +32,7 @@ Public Class IQItems
             myCol.Add(myValue, "ID" & myValue)
             rs.MoveNext()
         Loop
+        rs.Close()
 
         Return myCol
 
@@ -77,6 +78,7 @@ Public Class IQItems
                     myCol.Add(myItem, "ID" & myItem.ID)
                     rs.MoveNext()
             Loop
+            rs.Close()
 
         End If
 
@@ -107,6 +109,7 @@ Public Class IQItems
             myCol.Add(myValue, "ID" & myValue)
             rs.MoveNext()
         Loop
+        rs.Close()
 
         Return myCol
 
@@ -144,6 +147,7 @@ Public Class IQItems
                 myItem.ID = rs.Fields("ItemID").Value
 
             End If
+            rs.Close()
 
         Catch ex As Exception
             'No Item with this value
@@ -174,6 +178,7 @@ Public Class IQItems
                 ValDate = rs.Fields(1).Value
 
             End If
+            rs.Close()
 
         Catch ex As Exception
             'Error Here
@@ -204,6 +209,7 @@ Public Class IQItems
                 ValDate = rs.Fields(1).Value
 
             End If
+            rs.Close()
 
         Catch ex As Exception
             'Error Here

@@ -76,6 +76,7 @@ Module Module1
         Dim ENItemGuid As String
         Dim ENItemObj As Long
         Dim bDeleteItem As Boolean
+        Dim dFailed As Date = Date.MaxValue
         Dim sw As New Stopwatch
         Dim bDoit As Boolean = False
 
@@ -121,7 +122,7 @@ Module Module1
             ' used as LastSeq directly. Without the parameter the value stays -1.
             If InStr(sParam, "/LastSeq", CompareMethod.Text) > 0 Then
                 iPos = InStr(sParam, "=", CompareMethod.Text)
-                If iPos >= 0 Then
+                If iPos > 0 Then
                     ss = Mid(sParam, iPos + 1)
                     iLastSeq = CLng(ss)
                 End If
@@ -447,6 +448,12 @@ Module Module1
                 AddNotes(IQENNBGuid, IQENTagGuid, DBOptions.SyncParams.LastSeq, aIQ, False)
                 sENLog &= aIQ.Count.ToString & "/" & aENN.Count.ToString & vbTab
             End If
+            If QuitENError() Then
+                sENError &= "Error EN server, Output=-5"
+                WriteLog()
+                Main = -5
+                Exit Function
+            End If
             For Each ENENMeta In aIQ
                 ENItemGuid = ENENMeta.Guid
                 it = AllItems.GetItembyGuid(ENItemGuid)
@@ -495,9 +502,8 @@ Module Module1
                     Else
                         it.Read(True)
                         If it.ENTrash = False Then
-                            ' UpdateNote returns "" when the server note is at least as new as the
-                            ' item or the upload fails; such items are logged with ":X" and do not
-                            ' advance SyncUpdate.
+                            ' UpdateNote returns "" when the upload fails; such items are logged with
+                            ' ":X" and keep SyncUpdate below them.
                             If UpdateNote(it, IQENNBGuid) <> "" Then
                                 bDeleteItem = True
                             End If
@@ -515,10 +521,13 @@ Module Module1
                         IQI.Add(it.ID, "ID" & it.ID)
                     Else
                         sENLog &= ", " & ENItemGuid.ToString & ":X, "
+                        If it.ItemLastMod < dFailed Then dFailed = it.ItemLastMod
                     End If
 
                 Next ENItemObj
             End If
+            ' The cut-off stays below the oldest item that failed, so the next run selects it again.
+            If SyncUpdate >= dFailed Then SyncUpdate = dFailed.AddSeconds(-1)
 
             '--------------------------------------------------------
             With DBOptions.SyncParams
@@ -716,8 +725,8 @@ Module Module1
         End If
     End Function
     ''' <summary>
-    ''' Returns the note guid when the note was created or updated, and "" when the item is not
-    ''' newer than the note or a call fails.
+    ''' Returns the note guid when the note was created or updated or is already at least as new as
+    ''' the item, and "" when a call fails.
     ''' </summary>
     Function UpdateNote(it As IQItem, ENNBGuid As String) As String
 
@@ -736,11 +745,11 @@ Module Module1
 
                 If it.Guid <> "" Then
                     Try
-                        ' If GetNote fails the item is treated as new: a note is created in
+                        ' If the note is not found the item is treated as new: a note is created in
                         ' ENNBGuid and, when its guid differs, it replaces the item's guid and is
-                        ' saved with SaveGuid.
+                        ' saved with SaveGuid. Other errors end this item's upload.
                         ENNote = store.GetNote(it.Guid, False, False, False, False)
-                    Catch ex As Exception
+                    Catch ex As EDAMNotFoundException
                         sENError &= " UpdateNote GetNote error "
                     End Try
                 End If
@@ -837,6 +846,8 @@ Module Module1
                         UpdateNote = retNote.Guid
                         ENCurSeqN = retNote.UpdateSequenceNum
                     End With
+                Else
+                    UpdateNote = ENNote.Guid
                 End If
             Catch ex As EDAMSystemException
                 ENSysEx = ex
@@ -1177,6 +1188,7 @@ Module Module1
         Dim s As String
         Dim sb As New SolidBrush(ColorTranslator.FromHtml(sColor))
         Dim c As Color = sb.Color
+        sb.Dispose()
         Dim i, j As Integer
         Dim r, g, b As Integer
         Dim cm As Single
@@ -1431,12 +1443,11 @@ Module Module1
                         i = i + NumGot
 
                     Catch ex As EDAMSystemException
-                        ' A rate-limit error is stored for QuitENError and ends only the current
-                        ' pass; a not-found error ends the pass without being stored.
-                        If ex.ErrorCode = EDAMErrorCode.RATE_LIMIT_REACHED Then
-                            ENSysEx = ex
-                            Exit Do
-                        End If
+                        ' A system error, such as the rate limit, is stored for QuitENError and
+                        ' ends only the current pass; a not-found error ends the pass without
+                        ' being stored.
+                        ENSysEx = ex
+                        Exit Do
                     Catch ex1 As EDAMNotFoundException
                         Exit Do
 
@@ -1538,6 +1549,10 @@ Module Module1
         nb.Name = sName
         Try
             nb = store.CreateNotebook(nb)
+        Catch ex As EDAMSystemException
+            ENSysEx = ex
+        Catch ex As EDAMUserException
+            ENUserEx = ex
         Catch
 
         End Try
@@ -1653,6 +1668,7 @@ Module Module1
                 rs2.MoveFirst()
                 ReadParamDB = rs2.Fields(0).Value & ""
             End If
+            rs2.Close()
         Catch ex As Exception
         End Try
     End Function
@@ -1675,6 +1691,7 @@ Module Module1
             End If
             rs2.Fields(0).Value = sValue
             rs2.Update()
+            rs2.Close()
             SaveParamDB = True
         Catch ex As Exception
 

@@ -16,6 +16,7 @@ Public Class TextFields
                 sValue = rs.Fields(0).Value & ""
                 ValDate = rs.Fields(1).Value
             End If
+            rs.Close()
         Catch ex As Exception
         End Try
         Return sValue
@@ -49,6 +50,7 @@ Public Class TextFields
                     rs.Fields("FieldID").Value = FID
                     rs.Fields("Value").Value = sValue
                     rs.Update()
+                    rs.Close()
                 End If
             Else
                 sSQL = "DELETE" & sSQL
@@ -74,6 +76,7 @@ Public Class NumberFields
                 dValue = rs.Fields(0).Value
                 ValDate = rs.Fields(1).Value
             End If
+            rs.Close()
         Catch ex As Exception
         End Try
 
@@ -102,6 +105,7 @@ Public Class NumberFields
                     rs.Fields("FieldID").Value = FID
                     rs.Fields("Value").Value = iValue
                     rs.Update()
+                    rs.Close()
                 End If
             Else
                 sSQL = "DELETE" & sSQL
@@ -129,6 +133,7 @@ Public Class NumberFields
                 rs.MoveFirst()
                 MaxValue = rs.Fields("Value").Value
             End If
+            rs.Close()
         Catch ex As Exception
         End Try
 
@@ -158,6 +163,7 @@ Public Class YNFields
                     rs.Fields("FieldID").Value = FID
                     rs.Fields("Value").Value = bValue
                     rs.Update()
+                    rs.Close()
                 End If
             Else
                 sSQL = "DELETE" & sSQL
@@ -331,6 +337,7 @@ Public Class Tags
                     Loop
                 End If
             End If
+            rs.Close()
 
         Catch ex As Exception
             ReadDB = False
@@ -358,6 +365,7 @@ Public Class Tags
                     rs.Update()
                 End If
             End If
+            rs.Close()
         Catch ex As Exception
             sENLog += " Tags SaveValue error "
             SaveValue = False
@@ -397,6 +405,7 @@ Public Class IQItem
                 rs.Fields("IDUser").Value = "ENSync"
                 rs.Update()
                 ID = rs.Fields("ID").Value
+                rs.Close()
             End If
         Catch ex As Exception
         End Try
@@ -496,6 +505,7 @@ Public Class IQItem
         Dim sNewValue As String = ""
         Dim ValDate As DateTime
         sValue = tFields.ReadValue(6, Me.ID, ValDate)
+        sNewValue = sValue
 
         '* set the value
         If bTrue = False Then
@@ -566,6 +576,7 @@ Public Class IQItem
                     Me.ItemLastMod = rs.Fields("ModifiedValue").Value
                 End If
             End If
+            rs.Close()
         Catch ex As Exception
             sENLog += " ReadItemLastMod error "
         End Try
@@ -603,6 +614,7 @@ Public Class IQItem
                     Next
                 End If
             End If
+            rs.Close()
 
         Catch ex As Exception
         End Try

@@ -31,6 +31,9 @@ Public Class RuleTests
         E.Exec("INSERT INTO ¯fText (ItemID, FieldID, Value, Modified) VALUES (@p0, 6, '|B|', '2020-01-02 03:04:05')", it.ID)
         it.SetStrikeThru(True)
         Assert.Equal("|B|S|", E.Text(6, it.ID))
+        ' An item already struck through keeps its format text.
+        it.SetStrikeThru(True)
+        Assert.Equal("|B|S|", E.Text(6, it.ID))
         it.SetStrikeThru(False)
         Assert.Equal("|B|", E.Text(6, it.ID))
         Assert.Equal(New Date(2020, 1, 2, 3, 4, 5), E.Exec("SELECT Modified FROM ¯fText WHERE FieldID=6"))

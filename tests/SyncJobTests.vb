@@ -67,6 +67,20 @@ Public Class SyncJobTests
         Assert.Equal(0, E.Sync(0))
         Assert.False(E.Store().GetNote(E.Text(148, b), False, False, False, False).Active)
         Assert.True(E.Store().GetNote(E.Text(148, a), False, False, False, False).Active)
+
+        ' An item whose upload fails (a note needs a title) is tried again on the next run, though
+        ' a newer item went up after it.
+        Dim c As Long = E.AddItem("", "<p>three</p>", Now.AddMinutes(2))
+        Dim d As Long = E.AddItem("Fourth", "<p>four</p>", Now.AddMinutes(3))
+        Assert.Equal(0, E.Sync(0))
+        Assert.Contains(", " & c & ":X", E.Param("ENSyncOutput"))
+        Assert.NotEqual("", E.Text(148, d))
+        E.Exec("UPDATE ¯fText SET Value='Third' WHERE FieldID=1 AND ItemID=@p0", c)
+        Assert.Equal(0, E.Sync(0))
+        Assert.Equal("Third", E.Store().GetNote(E.Text(148, c), False, False, False, False).Title)
+        ' Both are in step now, so the next run has nothing to try again.
+        Assert.Equal(0, E.Sync(0))
+        Assert.DoesNotContain(":X", E.Param("ENSyncOutput"))
     End Sub
 
     <Fact>
