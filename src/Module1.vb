@@ -1133,7 +1133,6 @@ Module Module1
         Dim i As Long, i1 As Integer, i2 As Integer
         Dim s As String
         Dim cTableAtt As GenCollection
-        Dim icount As Integer
 
         Dim TableGenString As New GenCollection
         TableGenString.LoadFromList("style,summary,width,border,cellspacing,cellpadding,bgcolor", ",", "", True, "")
@@ -1144,7 +1143,7 @@ Module Module1
         Try
             i = 1
             Do
-                i1 = InStr(CInt(i), sDoc, "<table", CompareMethod.Text)
+                i1 = InStr(i, sDoc, "<table", CompareMethod.Text)
                 If i1 >= i Then
                     i1 = i1 + 6
                     i2 = InStr(i1, sDoc, ">", CompareMethod.Text)
@@ -1157,7 +1156,6 @@ Module Module1
                     cTableAtt = New GenCollection
                     ColRemoves = New Dictionary(Of String, String)
                     cTableAtt.LoadFromList(s, " ", "", True, "=")
-                    icount = CInt(cTableAtt.Count)
                     For Each KVP In cTableAtt.mCol
                         If TableGenString.Exists(KVP.Key) = False Then
                             ColRemoves.Add(KVP.Key, KVP.Value)
@@ -1424,11 +1422,11 @@ Module Module1
                 'read list until all notes are read
                 Do
                     Try
-                        NewNotesMetaList = store.FindNotesMetadata(NoteFilt, CInt(i), CInt(maxitemlen), ResultSpec)
+                        NewNotesMetaList = store.FindNotesMetadata(NoteFilt, i, maxitemlen, ResultSpec)
 
                         NumGot = NewNotesMetaList.Notes.Count
                         For n1 = 0 To NumGot - 1
-                            ENNMeta = NewNotesMetaList.Notes.Item(CInt(n1))
+                            ENNMeta = NewNotesMetaList.Notes.Item(n1)
                             'only add notes newer than the last sequence number
                             If ENNMeta.UpdateSequenceNum <= LastSeq Then
                                 Exit Do
@@ -1462,7 +1460,7 @@ Module Module1
         Next loopstep
     End Sub
     Public Sub Sleep(ByVal iMSec As Long)
-        Thread.Sleep(CInt(iMSec))
+        Thread.Sleep(iMSec)
     End Sub
 
     Public Function OpenDBConn(ByVal sConn As String) As Boolean
@@ -1708,7 +1706,7 @@ Module Module1
 
         Try
             l = col.Count
-            For i = CLng(1) To CLng(l)
+            For i = 1 To l
                 scell = col(i)
                 s &= scell
                 If i < l Then s &= sDel
@@ -1756,11 +1754,11 @@ Module Module1
 
         StartDel = 1
         For i = 1 To instance
-            n1 = InStr(CInt(StartDel), XMLSource, stNameTag, CompareMethod.Text)
+            n1 = InStr(StartDel, XMLSource, stNameTag, CompareMethod.Text)
             If n1 >= StartDel Then
                 ' The value starts just after the first end delimiter following the opening tag,
                 ' so its attributes are skipped.
-                n1 = InStr(CInt(n1 + 1), XMLSource, ss2, CompareMethod.Text) + 1
+                n1 = InStr(n1 + 1, XMLSource, ss2, CompareMethod.Text) + 1
                 StartDel = n1
             Else
                 Exit Function
@@ -1769,9 +1767,9 @@ Module Module1
 
         ' The closing tag is searched from the value's start, so with nested tags of the same name
         ' the first closing tag ends the value.
-        EndName = InStr(CInt(StartDel), XMLSource, endNameTag, CompareMethod.Text)
+        EndName = InStr(StartDel, XMLSource, endNameTag, CompareMethod.Text)
 
-        If EndName > 0 Then FindKey = Mid(XMLSource, CInt(StartDel), CInt(EndName - StartDel))
+        If EndName > 0 Then FindKey = Mid(XMLSource, StartDel, EndName - StartDel)
 
     End Function
 
