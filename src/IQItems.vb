@@ -62,7 +62,7 @@ Public Class IQItems
         rs.Open(sSQL, db2, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
         ' A State above zero means the recordset opened.
-        If (rs.State > 0) Then
+        If (rs.State > ADODB.ObjectStateEnum.adStateClosed) Then
 
             If (rs.EOF = False) Then
                 rs.MoveFirst()

@@ -570,7 +570,7 @@ Public Class IQItem
         sSQL = "SELECT ¯Items.ModifiedValue FROM ¯Items WHERE ¯Items.ID = " & ID
         Try
             rs.Open(sSQL, db2, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
-            If Not (rs.State = 0) Then
+            If Not (rs.State = ADODB.ObjectStateEnum.adStateClosed) Then
                 If rs.EOF = False Then
                     rs.MoveFirst()
                     Me.ItemLastMod = rs.Fields("ModifiedValue").Value
@@ -596,7 +596,7 @@ Public Class IQItem
             ' than stale ones.
             Me.listTags = New List(Of String)
             rs.Open(sSQL, db2, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic)
-            If Not (rs.State = 0) Then
+            If Not (rs.State = ADODB.ObjectStateEnum.adStateClosed) Then
                 If rs.EOF = False Then
                     rs.MoveFirst()
                     Dim sTagName As String
