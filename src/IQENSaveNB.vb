@@ -21,11 +21,9 @@ Public Class IQNotebook
         Return ret
     End Function
     Public Sub DeSerialize(ByVal ser As String)
-        Dim tmp As EvernoteSDK.Advanced.EDAMNote
         Dim ts As Long
         Dim Arr
         Dim sep = vbTab
-        tmp = New EvernoteSDK.Advanced.EDAMNote
         Arr = Split(ser, sep)
         ' If a line has missing or unreadable fields, the fields read before the failure are kept
         ' and the rest stay at their defaults.
@@ -36,10 +34,7 @@ Public Class IQNotebook
             isDefault = CBool(Arr(3))
             SeqNb = CLng(Arr(4))
             ts = CLng(Arr(5))
-            ' The note object only carries the timestamp so that its Updated value can be turned
-            ' back into a DateTime.
-            tmp.Updated = ts
-            Updated = tmp.Updated.ToDateTime
+            Updated = ts.ToDateTime
         Catch ex As Exception
         End Try
     End Sub

@@ -1,7 +1,7 @@
-' Stands in for the Evernote Cloud SDK session (EvernoteSDK.Advanced.ENSessionAdvanced), its
-' EDAMNote type and EvernoteSDK.TimeConversions_EvernoteSDK. Sign-in is a plain stand-in: each
-' service host has one local account kept in ONE readable XML file, <folder>/<host>.xml, where
-' <folder> is %EVERNOTE_STUB_DIR% or, unset, .evernote-stub under the user's home folder.
+' Stands in for the Evernote Cloud SDK session (EvernoteSDK.Advanced.ENSessionAdvanced) and
+' EvernoteSDK.TimeConversions_EvernoteSDK. Sign-in is a plain stand-in: each service host has one
+' local account kept in ONE readable XML file, <folder>/<host>.xml, where <folder> is
+' %EVERNOTE_STUB_DIR% or, unset, .evernote-stub under the user's home folder.
 Imports Evernote.EDAM.Type
 
 Namespace EvernoteSDK
@@ -23,10 +23,6 @@ Namespace EvernoteSDK
 End Namespace
 
 Namespace EvernoteSDK.Advanced
-    Public Class EDAMNote
-        Inherits Note
-    End Class
-
     Public Class ENSessionAdvanced
         Private Shared _shared As ENSessionAdvanced
         Private ReadOnly file As String
