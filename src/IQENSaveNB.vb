@@ -12,13 +12,13 @@ Public Class IQNotebook
     Public Function Serialize() As String
         Dim Ret As String
         Dim Sep As String = vbTab
-        ret = Name
-        ret = ret & Sep & GUID & Sep
+        Ret = Name
+        Ret = Ret & Sep & GUID & Sep
         ' A True flag is written as -1, the value CInt gives it, and CBool reads that text back as
         ' True.
-        ret = ret & StackName & Sep & (CInt(isDefault)).ToString & Sep & SeqNb.ToString & Sep
-        ret = ret & Updated.ToEdamTimestamp
-        Return ret
+        Ret = Ret & StackName & Sep & (CInt(isDefault)).ToString & Sep & SeqNb.ToString & Sep
+        Ret = Ret & Updated.ToEdamTimestamp
+        Return Ret
     End Function
     Public Sub DeSerialize(ByVal ser As String)
         Dim ts As Long
@@ -72,7 +72,7 @@ Public Class IQNotebooks
         Dim i As Integer
         Dim imax As Long
         Dim arrNB
-        Dim mNote As IQNotebook
+        Dim mNB As IQNotebook
         ' Any notebooks already held are dropped.
         mCol = New Collection
         arrNB = Split(ser, SepN)
@@ -80,9 +80,9 @@ Public Class IQNotebooks
         For i = 0 To imax
             sNB = arrNB(i)
             If sNB <> "" Then
-                mNote = New IQNotebook
-                mNote.DeSerialize(sNB)
-                Me.add(mNote)
+                mNB = New IQNotebook
+                mNB.DeSerialize(sNB)
+                Me.add(mNB)
             End If
         Next
     End Sub
