@@ -1,5 +1,5 @@
 ''' <summary>
-''' The rules that the jobs rest on, through the program's own code.
+''' The rules that the sync runs rest on, through the program's own code.
 ''' </summary>
 Public Class RuleTests
 

@@ -2,8 +2,8 @@ Imports EvernoteSDK
 Imports Evernote.EDAM.Type
 
 ''' <summary>
-''' One test a job: the built program started as the item database program starts it, against a
-''' fresh database and an empty stand-in account.
+''' The program's modes, each run as the item database program starts it, against a fresh database
+''' and an empty stand-in account.
 ''' </summary>
 Public Class SyncJobTests
     Private ReadOnly E As New SyncEnv
