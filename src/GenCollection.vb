@@ -59,7 +59,7 @@ Public Class GenCollection
     ''' The value of the entry at index i, counted from 0 in the order of adding.
     ''' </summary>
     Public Function item(ByVal i As Long) As String
-        Return mCol.Values.ElementAt(CInt(i))
+        Return mCol.Values.ElementAt(i)
     End Function
 
     Public Sub Clear()
